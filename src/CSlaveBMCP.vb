@@ -281,7 +281,8 @@ Public Class CSlaveBMCP
         m_Slave_User_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH))
 
         ' The extended parameter section is optional and is read only if bytes remain. Otherwise
-        ' m_Ext_Prm_Data keeps its previous value.
+        ' m_Ext_Prm_Data becomes empty.
+        m_Ext_Prm_Data = New CHexString()
         If h.Length > 0 Then
             h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
             m_Ext_Prm_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH))
