@@ -20,6 +20,7 @@ Public Class BMCPTests
         Dim h As New CHexString("0a1B")
         h.Value = "ABC"
         h.Value = "ZZ"
+        h.Value = "0A 1"
         Assert.Equal("0a1B", h.Value)
         Assert.Equal(2, h.Length)
         Assert.True(CHexString.IsValidHexString("00FF", 2))
