@@ -151,6 +151,7 @@ Public Class CSlaveBMCP
     Public Function AddModuleType(aModuleTypeID As String, aHexCode As String, aDescription As String) As Boolean
 
         Dim aHexStr As CHexString
+        Dim aEntry As DictionaryEntry
 
         If Me.ModuleTypeExists(aModuleTypeID) = True Then
             Return (False)
@@ -166,13 +167,20 @@ Public Class CSlaveBMCP
         ' up, and the new type is refused if any part already names a type. For "42840805" that is
         ' "42840805", "428408", "4284" and "42". This keeps the shortest-first scan in the
         ' Cfg_Data setter from stopping early on a registered prefix. The full-length check also
-        ' refuses a duplicate code, with case ignored.
+        ' refuses a duplicate code, with case ignored. A new code that is itself the leading part of a
+        ' registered code is refused as well.
         For i As Integer = aHexStr.Length To 1 Step -1
 
             If Me.GetModuleTypeIDFromHexCode(aHexStr.GetSubHex(i).Value) <> "" Then
                 Return (False)
             End If
         Next i
+        For Each aEntry In m_ModuleTypes
+
+            If DirectCast(aEntry.Value, CModuleType).HexCode.Value.StartsWith(aHexCode, StringComparison.OrdinalIgnoreCase) Then
+                Return (False)
+            End If
+        Next
         m_ModuleTypes.Add(aModuleTypeID, New CModuleType(aModuleTypeID, aHexStr, aDescription))
 
         If m_nMaxHexCodeLength < aHexStr.Length Then
@@ -909,7 +917,7 @@ Public Class CSlaveBMCP
                 ' Codes are tried shortest first, up to the longest registered code. For "96A4"
                 ' the one-byte "96" is not registered, so the two-byte match gives
                 ' AO_SP_READBACK_POS_D, while "94A4" gives AI_OUT and then AO_SP. This only works
-                ' because AddModuleType refuses a code whose leading bytes are already a
+                ' because AddModuleType refuses a code that starts with, or is the start of, a
                 ' registered code.
                 For i As Integer = 1 To m_nMaxHexCodeLength
 

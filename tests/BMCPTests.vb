@@ -206,6 +206,7 @@ Public Class BMCPTests
         Assert.False(s.AddModuleType("DUP", "a4", "known code"))
         Assert.False(s.AddModuleType("LONGER", "94FE", "starts with AI_OUT"))
         Assert.False(s.ModuleTypeExists("LONGER"))
+        Assert.False(s.AddModuleType("SHORTER", "42", "leading part of AI_OUT_EXT"))
         Assert.True(s.AddModuleType("NEW", "FEFE", "new"))
     End Sub
 
