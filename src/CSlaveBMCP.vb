@@ -447,7 +447,8 @@ Public Class CSlaveBMCP
                 Return (False)
             End If
 
-            If h.ExtractHex(CInt(aLength - LEN_LENGTH), Nothing) = False Then
+            ' A length below two cannot count its own prefix.
+            If aLength < LEN_LENGTH OrElse h.ExtractHex(CInt(aLength - LEN_LENGTH), Nothing) = False Then
                 Return (False)
             End If
         Next i
