@@ -322,32 +322,32 @@ Public Class CSlaveBMCP
         aTmpHexString.Attach(Me.m_Prm_User_Prm_Data, False)
         ' The length counts its own two bytes and goes in front of the section, because SetBMCP
         ' reads the length first.
-        aLength.ConvertFromNumber(aTmpHexString.Length + 2, LEN_LENGTH)
+        aLength.ConvertFromNumber(aTmpHexString.Length + LEN_LENGTH, LEN_LENGTH)
         aTmpHexString.Attach(aLength, True)
         h.Attach(aTmpHexString, False)
 
         aTmpHexString.Value = Me.Cfg_Data
-        aLength.ConvertFromNumber(aTmpHexString.Length + 2, LEN_LENGTH)
+        aLength.ConvertFromNumber(aTmpHexString.Length + LEN_LENGTH, LEN_LENGTH)
         aTmpHexString.Attach(aLength, True)
         h.Attach(aTmpHexString, False)
 
-        aTmpHexString.ConvertFromNumber(Me.m_Add_Tab.Length + 2, LEN_LENGTH)
+        aTmpHexString.ConvertFromNumber(Me.m_Add_Tab.Length + LEN_LENGTH, LEN_LENGTH)
         h.Attach(aTmpHexString, False)
         h.Attach(Me.m_Add_Tab, False)
 
-        aTmpHexString.ConvertFromNumber(Me.m_Slave_User_Data.Length + 2, LEN_LENGTH)
+        aTmpHexString.ConvertFromNumber(Me.m_Slave_User_Data.Length + LEN_LENGTH, LEN_LENGTH)
         h.Attach(aTmpHexString, False)
         h.Attach(Me.m_Slave_User_Data, False)
 
         ' Written only when non-empty, matching the reader, which treats a missing last section as
         ' empty. An empty extended section read from input is therefore not written back.
         If Me.m_Ext_Prm_Data.Length > 0 Then
-            aTmpHexString.ConvertFromNumber(Me.m_Ext_Prm_Data.Length + 2, LEN_LENGTH)
+            aTmpHexString.ConvertFromNumber(Me.m_Ext_Prm_Data.Length + LEN_LENGTH, LEN_LENGTH)
             h.Attach(aTmpHexString, False)
             h.Attach(Me.m_Ext_Prm_Data, False)
         End If
         ' The total length also counts its own two bytes and goes at the very front.
-        aTmpHexString.ConvertFromNumber(h.Length + 2, LEN_LENGTH)
+        aTmpHexString.ConvertFromNumber(h.Length + LEN_LENGTH, LEN_LENGTH)
         h.Attach(aTmpHexString, True)
 
         Return (h.Value)
