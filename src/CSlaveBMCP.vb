@@ -242,7 +242,7 @@ Public Class CSlaveBMCP
     Public Function SetBMCP(aBMCPString As String) As Boolean
 
         Dim h As CHexString
-        Dim aBMCPLength As Long
+        Dim aSectionLength As Long
 
         If IsValidBMCP(aBMCPString) = False Then
             Return (False)
@@ -265,7 +265,7 @@ Public Class CSlaveBMCP
 
         ' Each section length includes its own two bytes. A parameter section length of 14 leaves
         ' 14 - 2 - 10 = 2 bytes of user parameter data.
-        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
+        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aSectionLength)
         m_Prm_Station_Status = h.ExtractGetSubHex(1)
         m_Prm_WD_Fact_1 = h.ExtractGetSubHex(1)
         m_Prm_WD_Fact_2 = h.ExtractGetSubHex(1)
@@ -275,25 +275,25 @@ Public Class CSlaveBMCP
         m_Prm_DPV1_Status_1 = h.ExtractGetSubHex(1)
         m_Prm_DPV1_Status_2 = h.ExtractGetSubHex(1)
         m_Prm_DPV1_Status_3 = h.ExtractGetSubHex(1)
-        m_Prm_User_Prm_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH - PRM_DATA_LENGTH))
+        m_Prm_User_Prm_Data = h.ExtractGetSubHex(CInt(aSectionLength - LEN_LENGTH - PRM_DATA_LENGTH))
 
-        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
+        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aSectionLength)
         ' Set through the property so the codes are split into modules when all of them match the
         ' catalogue.
-        Me.Cfg_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH)).Value
+        Me.Cfg_Data = h.ExtractGetSubHex(CInt(aSectionLength - LEN_LENGTH)).Value
 
-        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
-        m_Add_Tab = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH))
+        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aSectionLength)
+        m_Add_Tab = h.ExtractGetSubHex(CInt(aSectionLength - LEN_LENGTH))
 
-        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
-        m_Slave_User_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH))
+        h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aSectionLength)
+        m_Slave_User_Data = h.ExtractGetSubHex(CInt(aSectionLength - LEN_LENGTH))
 
         ' The extended parameter section is optional and is read only if bytes remain. Otherwise
         ' m_Ext_Prm_Data becomes empty.
         m_Ext_Prm_Data = New CHexString()
         If h.Length > 0 Then
-            h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aBMCPLength)
-            m_Ext_Prm_Data = h.ExtractGetSubHex(CInt(aBMCPLength - LEN_LENGTH))
+            h.ExtractGetSubHex(LEN_LENGTH).ConvertToNumber(aSectionLength)
+            m_Ext_Prm_Data = h.ExtractGetSubHex(CInt(aSectionLength - LEN_LENGTH))
         End If
         Return (True)
 
@@ -907,7 +907,7 @@ Public Class CSlaveBMCP
             HexCodeWasFound = True
 
             Dim aHexCode As CHexString
-            Dim aHashTable As Hashtable = New Hashtable()
+            Dim aModules As Hashtable = New Hashtable()
 
             ' The loop ends at the first position where no code matches, leaving HexCodeWasFound
             ' False.
@@ -931,7 +931,7 @@ Public Class CSlaveBMCP
                     If aModuleTypeID <> "" Then
 
                         aHexStr.ExtractHex(i, aHexCode)
-                        aHashTable.Add((aHashTable.Count + 1).ToString, aModuleTypeID)
+                        aModules.Add((aModules.Count + 1).ToString, aModuleTypeID)
                         HexCodeWasFound = True
                         Exit For
                     End If
@@ -942,7 +942,7 @@ Public Class CSlaveBMCP
             ' loop and gives an empty module list, so the getter returns "". With an empty
             ' catalogue, m_nMaxHexCodeLength is 0 and any non-empty value is kept raw.
             If HexCodeWasFound = True Then
-                m_Modules = aHashTable
+                m_Modules = aModules
                 m_Cfg_Data = Nothing
             Else
                 m_Cfg_Data = New CHexString(value)
