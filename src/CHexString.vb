@@ -109,7 +109,7 @@ Public Class CHexString
             While aStr.Length > 0
                 Dim sTmp As String = aStr.Substring(0, 2)
                 aStr = aStr.Remove(0, 2)
-                Dim yVal As Byte = Byte.Parse(sTmp, NumberStyles.AllowHexSpecifier)
+                Byte.Parse(sTmp, NumberStyles.AllowHexSpecifier)
             End While
         Catch ex As Exception
             Return False
